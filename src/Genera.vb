@@ -28,7 +28,7 @@ Public Class Genera
 
         VociObj = Voce.GetVoices("", "")
 
-        Dim vettoreStringhe(VociObj.Count) As String
+        Dim vettoreStringhe(VociObj.Count - 1) As String
         For i = 0 To VociObj.Count - 1
             vettoreStringhe(i) = "N. " & CStr(i) & " Voce: " & VociObj.Item(i).GetDescription(1033)
         Next
@@ -64,7 +64,7 @@ Public Class Genera
             waveFile.Close()
 
             'Garbage
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Voice)
+            If Marshal.IsComObject(Voice) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Voice)
 
             ' Every step reports "OK" or the exception text instead of throwing, so callers must
             ' compare the returned string.
