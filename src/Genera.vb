@@ -18,7 +18,7 @@ Public Class Genera
     Const DllPath As String = "C:\\InetPub\wwwroot\\Bin\\"
 
     <DllImport(DllPath & "waw2lipsyncdemo.dll", EntryPoint:="waw2lipsync")> _
-    Public Shared Function waw2lipsync(ByVal FileNameWav) As String
+    Public Shared Function waw2lipsync(ByVal FileNameWav As String) As String
     End Function
 
     Public Function LeggiVociInstallate() As String()
