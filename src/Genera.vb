@@ -212,10 +212,7 @@ Public Class Genera
             movie.SetFrames(FrameNumeros)
 
             input1 = New MINGXLib.input
-            ' The result is discarded. The call only throws when the name leaves the cache folder,
-            ' and the next line builds the path from a fixed folder instead of Path.
-            FileInCache(FileMp3)
-            input1.Create("c:\\Inetpub\\wwwroot\\ttscache\\" & FileMp3)
+            input1.Create(FileInCache(FileMp3))
             movie.StreamMp3(input1)
 
             ' scrittura file stringbuilder
@@ -256,10 +253,10 @@ Public Class Genera
             movie.Save(FileInCache(FileName & ".swf"))
 
             'garbage
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(movie)
+            If Marshal.IsComObject(movie) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(movie)
             ' Only the last Action created is released here.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(azione)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(input1)
+            If Marshal.IsComObject(azione) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(azione)
+            If Marshal.IsComObject(input1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(input1)
 
             Return "OK"
         Catch ex As Exception

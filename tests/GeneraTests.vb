@@ -73,4 +73,44 @@ Public Class GeneraTests
     Public Sub AnnosoftAsrWritesThePhonemeTimings()
         AssertWritesPhonemeTimings(Function(Nome) Tts.AnnosoftAsr(Nome))
     End Sub
+
+    <Fact>
+    Public Sub FlashSwfMovesTheMouthByThePhones()
+        Tts.Wave("Hello world", "f", 0)
+        Tts.Mp3("f")
+        File.WriteAllText(Tts.Path & "f.txt", "f.wav" & vbTab & "1000" & vbLf & "p" & vbTab & "200" & vbLf & "ow" & vbTab & "500" & vbLf)
+        Assert.Equal("OK", Tts.FlashSwf("f"))
+        Dim Swf() As Byte = File.ReadAllBytes(Tts.Path & "f.swf")
+        Assert.Equal("FWS", Encoding.ASCII.GetString(Swf, 0, 3))
+        Assert.Equal(7, CInt(Swf(3)))
+        Dim At As Integer = 8 + (5 + 4 * (Swf(8) >> 3) + 7) \ 8
+        Assert.Equal(12, CInt(Swf(At + 1)))
+        Assert.Equal(CInt(1000 / 83.33) + 1, BitConverter.ToUInt16(Swf, At + 2))
+        At += 4
+        Do Until BitConverter.ToUInt16(Swf, At) >> 6 = 12
+            Dim Length As Integer = BitConverter.ToUInt16(Swf, At) And 63
+            At += 2 + If(Length = 63, 4 + BitConverter.ToInt32(Swf, At + 2), Length)
+        Loop
+        ' Push 2 (p's frame), push 1 (the argument count), push "_root", GetVariable, push "bocca",
+        ' GetMember, push "gotoAndStop", CallMethod, Pop, end.
+        Assert.Equal("96050007020000009605000701000000960700005F726F6F74001C96070000626F63636100" &
+                     "4E960D0000676F746F416E6453746F7000521700",
+                     BitConverter.ToString(Swf, At + 2, BitConverter.ToUInt16(Swf, At) And 63).Replace("-", ""))
+    End Sub
+
+    <Fact>
+    Public Sub ValutaPhonemeMapsPhonesToMouthFrames()
+        For Each Caso As String In {"_ 1", "b 2", "uw 3", "r 4", "fv 5", "th 6", "l 7", "n 8", "ch 9", "h 10", "eh 11", "er 12", "oy 13", "ow 14", "f 0", "SIL 0"}
+            Assert.Equal(Caso.Split(" "c)(1), Tts.ValutaPhoneme(Caso.Split(" "c)(0)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FineRemovesAllButTheSwf()
+        For Each Estensione As String In {".wav", ".mp3", ".txt", ".swf"}
+            File.WriteAllText(Tts.Path & "e" & Estensione, "x")
+        Next
+        Assert.Equal("OK", Tts.Fine("e"))
+        Assert.Equal({"e.swf"}, Directory.GetFiles(Tts.Path).Select(Function(f) Path.GetFileName(f)))
+    End Sub
 End Class
