@@ -62,7 +62,7 @@ Namespace Global.MINGXLib
                 Item.Write(BitConverter.GetBytes(Single.Parse(Value, Globalization.CultureInfo.InvariantCulture)), 0, 4)
             End If
             Bytes.WriteByte(&H96)
-            Bytes.Write(BitConverter.GetBytes(CShort(Item.Length)), 0, 2)
+            Bytes.Write(BitConverter.GetBytes(CUShort(Item.Length)), 0, 2)
             Item.WriteTo(Bytes)
         End Sub
     End Class
@@ -72,7 +72,7 @@ Namespace Global.MINGXLib
         Private Rate As Double
         Private Tags As New MemoryStream
         Private Sound() As Byte
-        Private SoundAt, SoundFrames, SampleRate, SamplesPerFrame As Integer
+        Private SoundAt, SoundSamples, SampleRate As Integer
 
         Public Sub Create(ByVal Version As Integer)
             Me.Version = Version + 1
@@ -88,9 +88,9 @@ Namespace Global.MINGXLib
 
         Private Sub Tag(ByVal Code As Integer, ByVal Body() As Byte)
             If Body.Length < 63 Then
-                Tags.Write(BitConverter.GetBytes(CShort(Code << 6 Or Body.Length)), 0, 2)
+                Tags.Write(BitConverter.GetBytes(CUShort(Code << 6 Or Body.Length)), 0, 2)
             Else
-                Tags.Write(BitConverter.GetBytes(CShort(Code << 6 Or 63)), 0, 2)
+                Tags.Write(BitConverter.GetBytes(CUShort(Code << 6 Or 63)), 0, 2)
                 Tags.Write(BitConverter.GetBytes(Body.Length), 0, 4)
             End If
             Tags.Write(Body, 0, Body.Length)
@@ -112,14 +112,15 @@ Namespace Global.MINGXLib
             If Encoding.ASCII.GetString(Sound, 0, 3) = "ID3" Then
                 SoundAt = 10 + (CInt(Sound(6)) << 21 Or CInt(Sound(7)) << 14 Or CInt(Sound(8)) << 7 Or Sound(9))
             End If
-            Mp3Frame(SoundAt, SamplesPerFrame, SampleRate)
+            Dim Samples As Integer
+            Mp3Frame(SoundAt, Samples, SampleRate)
             Dim Stereo As Integer = If((Sound(SoundAt + 3) >> 6) = 3, 0, 1)
             Dim Code As Integer = If(SampleRate >= 44100, 3, If(SampleRate >= 22050, 2, If(SampleRate >= 11025, 1, 0)))
             Dim Format As Integer = Code << 2 Or 2 Or Stereo
             Dim Head As New MemoryStream
             Head.WriteByte(CByte(Format))
             Head.WriteByte(CByte(2 << 4 Or Format))
-            Head.Write(BitConverter.GetBytes(CShort(SampleRate / Rate)), 0, 2)
+            Head.Write(BitConverter.GetBytes(CUShort(SampleRate / Rate)), 0, 2)
             Head.Write(BitConverter.GetBytes(0S), 0, 2)
             Tag(18, Head.ToArray())
         End Sub
@@ -134,16 +135,15 @@ Namespace Global.MINGXLib
             If Sound IsNot Nothing Then
                 Dim Block As New MemoryStream
                 Dim Start As Integer = SoundAt
-                Dim Samples, Length, Hz As Integer
-                Dim Count As Integer = 0
-                Length = Mp3Frame(SoundAt, Samples, Hz)
-                Do While Length > 0 AndAlso SoundFrames * SamplesPerFrame < FramesWritten * SampleRate / Rate
+                Dim Before As Integer = SoundSamples
+                Dim Samples, Hz As Integer
+                Dim Length As Integer = Mp3Frame(SoundAt, Samples, Hz)
+                Do While Length > 0 AndAlso SoundSamples < FramesWritten * SampleRate / Rate
                     SoundAt += Length
-                    SoundFrames += 1
-                    Count += Samples
+                    SoundSamples += Samples
                     Length = Mp3Frame(SoundAt, Samples, Hz)
                 Loop
-                Block.Write(BitConverter.GetBytes(CShort(Count)), 0, 2)
+                Block.Write(BitConverter.GetBytes(CUShort(SoundSamples - Before)), 0, 2)
                 Block.Write(BitConverter.GetBytes(0S), 0, 2)
                 Block.Write(Sound, Start, SoundAt - Start)
                 Tag(19, Block.ToArray())
@@ -163,8 +163,8 @@ Namespace Global.MINGXLib
             For Shift As Integer = 56 To 0 Step -8
                 Swf.Write(CByte(Stage >> Shift And 255UL))
             Next
-            Swf.Write(CShort(Rate * 256))
-            Swf.Write(CShort(Math.Max(Frames, FramesWritten)))
+            Swf.Write(CUShort(Rate * 256))
+            Swf.Write(CUShort(Math.Max(Frames, FramesWritten)))
             Tags.WriteTo(Swf.BaseStream)
             Swf.Close()
         End Sub
