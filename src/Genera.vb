@@ -319,7 +319,7 @@ Public Class Genera
                 NumFrame = 3
             Case "r"
                 NumFrame = 4
-            Case "fv"
+            Case "fv", "f", "v"
                 NumFrame = 5
             Case "th", "dh"
                 NumFrame = 6

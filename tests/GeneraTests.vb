@@ -100,7 +100,7 @@ Public Class GeneraTests
 
     <Fact>
     Public Sub ValutaPhonemeMapsPhonesToMouthFrames()
-        For Each Caso As String In {"_ 1", "b 2", "uw 3", "r 4", "fv 5", "th 6", "l 7", "n 8", "ch 9", "h 10", "eh 11", "er 12", "oy 13", "ow 14", "f 0", "SIL 0"}
+        For Each Caso As String In {"_ 1", "b 2", "uw 3", "r 4", "fv 5", "th 6", "l 7", "n 8", "ch 9", "h 10", "eh 11", "er 12", "oy 13", "ow 14", "f 5", "v 5", "SIL 0"}
             Assert.Equal(Caso.Split(" "c)(1), Tts.ValutaPhoneme(Caso.Split(" "c)(0)))
         Next
     End Sub
