@@ -30,7 +30,7 @@ Public Class Genera
 
         Dim vettoreStringhe(VociObj.Count - 1) As String
         For i = 0 To VociObj.Count - 1
-            vettoreStringhe(i) = "N. " & CStr(i) & " Voce: " & VociObj.Item(i).GetDescription(1033)
+            vettoreStringhe(i) = "N. " & i & " Voce: " & VociObj.Item(i).GetDescription(1033)
         Next
 
         Return vettoreStringhe
@@ -40,12 +40,12 @@ Public Class Genera
     Public Function Wave(ByVal Text As String, ByVal FileName As String, ByVal Voce As Integer)
         Try
             Dim Voice As New SpVoice
-            Dim VocceObj As ISpeechObjectTokens
-            VocceObj = Voice.GetVoices("", "")
+            Dim VociObj As ISpeechObjectTokens
+            VociObj = Voice.GetVoices("", "")
 
             ' Voce is a zero-based index into the installed voices. An out-of-range value ends up
             ' in the returned exception text.
-            Voice.Voice = VocceObj.Item(Voce)
+            Voice.Voice = VociObj.Item(Voce)
             Dim Flags As SpeechVoiceSpeakFlags
             Flags = SpeechLib.SpeechVoiceSpeakFlags.SVSFlagsAsync
             Dim waveFile As New SpFileStream
@@ -138,9 +138,8 @@ Public Class Genera
     Public Function AnnosoftAsr(ByVal FileName As String)
         Try
             Dim FileWave As String = FileName & ".wav"
-            Dim risp As String
 
-            risp = waw2lipsync(FileInCache(FileWave))
+            waw2lipsync(FileInCache(FileWave))
 
             Return "OK"
         Catch ex As Exception
@@ -161,11 +160,10 @@ Public Class Genera
             Dim PausesArray() As String
             Dim Phoneme As String
             Dim FileMp3 As String
-            Dim InizioText As Integer
+            Dim Durata As Integer
             Dim FrameNumeros As Integer
 
             Dim sr As StreamReader
-            Dim sb As StringBuilder
             Dim Riga As String
             Dim FramesCounter As Integer = 0
 
@@ -185,13 +183,13 @@ Public Class Genera
                 Riga = sr.ReadLine
                 If Riga <> "" Then
                     If i = 0 Then
-                        PhonemesArray = Riga.Split(Chr(9))
+                        PhonemesArray = Riga.Split(vbTab)
                         ' The header line's second tab field is the length in milliseconds. At 12
                         ' fps one frame is 83.33 ms, so 2000 ms gives CInt(24.0)+1 = 25 frames.
-                        InizioText = CInt(PhonemesArray(1))
+                        Durata = CInt(PhonemesArray(1))
                     End If
                     If i > 0 Then
-                        PausesArray = Riga.Split(Chr(9))
+                        PausesArray = Riga.Split(vbTab)
                         Phoneme = ValutaPhoneme(PausesArray(0))
                         PhonemeList.Add(Phoneme)
                         PauseList.Add(PausesArray(1))
@@ -204,7 +202,7 @@ Public Class Genera
 
             ' Contiamo i frame
 
-            FrameNumeros = CInt(InizioText / 83.33) + 1
+            FrameNumeros = CInt(Durata / 83.33) + 1
             ' Creazione Movie
             movie = New MINGXLib.Movie
             movie.Create(6) '  6 = FLASH_VERSION_7
@@ -215,8 +213,6 @@ Public Class Genera
             input1.Create(FileInCache(FileMp3))
             movie.StreamMp3(input1)
 
-            ' scrittura file stringbuilder
-            sb = New StringBuilder
             ' Creazione del file Flash
             Dim j As Integer = 0
             FramesCounter = 0
