@@ -11,11 +11,11 @@ Imports System.Security.Principal
 
 Public Class Genera
 
-    Public Path As String = "C:\\Inetpub\\wwwroot\\ttscache\\"
+    Public Path As String = "C:\Inetpub\wwwroot\ttscache\"
     ''' <summary>
     ''' This must be a constant because DllImport attribute arguments are fixed at compile time.
     ''' </summary>
-    Const DllPath As String = "C:\\InetPub\wwwroot\\Bin\\"
+    Const DllPath As String = "C:\InetPub\wwwroot\Bin\"
 
     <DllImport(DllPath & "waw2lipsyncdemo.dll", EntryPoint:="waw2lipsync")> _
     Public Shared Function waw2lipsync(ByVal FileNameWav As String) As String
